@@ -60,7 +60,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
         {
             byte[] valueToRead = new byte[Convert.ToByte(parameters[1])];
             xUSBProtocol.Status readStatus = _connector.i2cRead(_deviceAddress, parameters[0], valueToRead.Length, ref valueToRead);
-            if (readStatus != xUSBProtocol.Status.ERROR_NONE)
+            if (readStatus != xUSBProtocol.Status.success)
             {
                 OnRaiseErrorReceived(new DataEventArgs<CommunicationError>(new CommunicationError("Error during reading the data.")));
                 return null;
@@ -80,7 +80,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
 				valueToWrite[i] = data[i + 1];
 			}
             xUSBProtocol.Status writeStatus = _connector.i2cWrite(_deviceAddress, data[0], valueToWrite.Length, valueToWrite);
-            if (writeStatus != xUSBProtocol.Status.ERROR_NONE)
+            if (writeStatus != xUSBProtocol.Status.success)
             {
                 OnRaiseErrorReceived(new DataEventArgs<CommunicationError>(new CommunicationError("Error during writing the data.")));
             }

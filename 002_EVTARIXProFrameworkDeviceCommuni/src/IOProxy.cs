@@ -256,7 +256,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             {
                 if (FirmwareVersion == FirwareVersions.v17_1_0 || FirmwareVersion == FirwareVersions.v17_1_1)
                 {
-                    if (xUSBProtocol.ReadGPIOlines(ref gpioBits) != xUSBProtocol.Status.Success)
+                    if (xUSBProtocol.ReadGPIOlines(ref gpioBits) != xUSBProtocol.Status.success)
                     {
                         return null;
                     }
@@ -551,7 +551,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             {
                 // Only the low 8 bits of both the device address and the register address are
                 // used.
-                if (xUSBProtocol.i2cWrite((byte)(IOProxy.DeviceAddress), (byte)address, data.Length, data) != xUSBProtocol.Status.Success)
+                if (xUSBProtocol.i2cWrite((byte)(IOProxy.DeviceAddress), (byte)address, data.Length, data) != xUSBProtocol.Status.success)
                 {
                     MessageBox.Show(String.Format("Unable to process write request for address 0x{0:X}.  No device is connected.", address), 
                             "I/O Error", 
@@ -576,7 +576,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
 
             lock (IOProxy.lockThis)
             {
-                if (xUSBProtocol.i2cRead((byte)(IOProxy.DeviceAddress), (byte)(address), size, ref data) != xUSBProtocol.Status.Success)
+                if (xUSBProtocol.i2cRead((byte)(IOProxy.DeviceAddress), (byte)(address), size, ref data) != xUSBProtocol.Status.success)
                 {
                     MessageBox.Show(String.Format("Unable to process read request for address 0x{0:X}.  "+
                         "Possible reasons: Target device on the I/O bus did not return ACK. "+
@@ -663,11 +663,11 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             switch (cmd.cmd)
             {
                 case USBCommands.WriteReg:
-                    status = xUSBProtocol.i2cWriteByteToRegister((byte)(IOProxy.DeviceAddress), (byte)cmd.parm1, (byte)cmd.parm2);
+                    status = (USBStatus)xUSBProtocol.i2cWriteByteToRegister((byte)(IOProxy.DeviceAddress), (byte)cmd.parm1, (byte)cmd.parm2);
                     break;
 
                 case USBCommands.ReadReg:
-                    status = xUSBProtocol.i2cReadByteFromRegister((byte)(IOProxy.DeviceAddress), (byte)cmd.parm1, ref readByte);
+                    status = (USBStatus)xUSBProtocol.i2cReadByteFromRegister((byte)(IOProxy.DeviceAddress), (byte)cmd.parm1, ref readByte);
                     cmd.parm2 = readByte;
                     break;
 
@@ -676,22 +676,22 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                     // being passed to ReadWritePort0.
                     byte tmpMask = (byte)~cmd.parm1;
                     byte tmpVal = (byte)cmd.parm2;
-                    status = xUSBProtocol.ReadWritePort0(tmpMask, tmpVal, ref readByte);
+                    status = (USBStatus)xUSBProtocol.ReadWritePort0(tmpMask, tmpVal, ref readByte);
                     break;
 
                 case USBCommands.ReadGPIO:
                     byte mask = 0xff;
-                    status = xUSBProtocol.ReadWritePort0(mask, 0, ref readByte);
+                    status = (USBStatus)xUSBProtocol.ReadWritePort0(mask, 0, ref readByte);
                     // Bits cleared in parm1 read back as zero.
                     cmd.parm2 = (readByte & cmd.parm1);
                     break;
 
                 case USBCommands.GenericWrite:
-                    status = xUSBProtocol.genericI2cWrite(cmd.data);
+                    status = (USBStatus)xUSBProtocol.genericI2cWrite(cmd.data);
                     break;
 
                 case USBCommands.GenericRead:
-                    status = xUSBProtocol.genericI2cRead((byte)cmd.parm1, cmd.parm2, cmd.parm3, ref cmd.data);
+                    status = (USBStatus)xUSBProtocol.genericI2cRead((byte)cmd.parm1, cmd.parm2, cmd.parm3, ref cmd.data);
                     break;
                 case USBCommands.GeneralAccess:
                     // data[0] holds flag bits: 0x10 means write then read, 0x20 means a read is
@@ -756,7 +756,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                     {
                         throw new Exception("IOProxy.ExecuteUSBCommand: Requested read count is too large.  Operation aborted.");
                     }
-                    status = xUSBProtocol.generalI2CAccess(ref cmd.data);
+                    status = (USBStatus)xUSBProtocol.generalI2CAccess(ref cmd.data);
                     break;
 
                 case USBCommands.EasyScaleWrite:
@@ -771,7 +771,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                     xUSBProtocol.SPIWrite(ref cmd.data);
                     break;
                 case USBCommands.ADS7870Convert:
-                    status = xUSBProtocol.ADS7870Convert(ref cmd.data);
+                    status = (USBStatus)xUSBProtocol.ADS7870Convert(ref cmd.data);
                     break;
             }
        }
