@@ -96,7 +96,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
 					paramStrings += ". " + Key + "=" + ParameterDictionary[Key].ToString();
 				}
 			}
-			// Example: "Set. speed=[Dec: -- Hex:05 Bin:00000101]".
+			// Example: "Set. speed=[Dec: 5 Hex:05 Bin:00000101]".
 			return (this.Name + paramStrings);
 		}
 

@@ -152,13 +152,13 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
 		public void ReadXml(System.Xml.XmlReader reader) {
             reader.MoveToContent();
             while (!reader.EOF) {
-                // Only attributes are read, and ParameterDictionary is not rebuilt, so a template
-                // loaded this way has a null dictionary and DataLength throws.
+                // ParameterDictionary is filled from the mask as the constructor fills it.
                 if ((reader.NodeType == XmlNodeType.Element) && (reader.Name == "DataFrameTemplate")) {
                     Name = reader.GetAttribute("Name");
                     HexHeader = Utils.ToByteArray(reader.GetAttribute("HexHeader"));
                     DataBitMask = reader.GetAttribute("DataBitMask");
                     Footer = reader.GetAttribute("Footer");
+                    ParameterDictionary = new DataFrameTemplate(Name, HexHeader, DataBitMask, Footer).ParameterDictionary;
                 }
                 // Read runs on every node, so the loop walks to the end of the stream; with
                 // several templates the last one wins.

@@ -28,13 +28,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
 		/// </summary>
 		/// <param name="bitString">String representation of Value.</param>
         public ParameterValue(string bitString){
-            int mod = bitString.Length%8;
-            // The pad is the remainder, not the count needed to reach a multiple of 8, so
-            // BitStringValue may still not be a whole number of bytes: 10 bits get 2 zeros and
-            // become 12.
-            _bitStringValue = bitString.PadLeft(bitString.Length+mod, '0');
-            // Built from the unpadded input; FromBitStringToByteArray drops any bits beyond the
-            // last full byte, so ByteArrayValue can hold fewer bits than BitStringValue.
+            // Padded on the left to a whole number of bytes: 10 bits become 16.
+            _bitStringValue = bitString.PadLeft((bitString.Length + 7) / 8 * 8, '0');
             _byteArrayValue = Utils.FromBitStringToByteArray(bitString);
         }
 		/// <summary>

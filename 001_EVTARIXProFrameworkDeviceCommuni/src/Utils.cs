@@ -15,9 +15,11 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
 		/// <param name="bytes">byte array to convert.</param>
 		/// <returns>Decimal formated string.</returns>
 		public static String ToDecString(byte[] bytes) {
-			// Returns a fixed placeholder whatever the input is, so ToString output never shows a
-			// decimal value.
-			return("--");
+			// The bytes are one unsigned number, least significant byte first: {0x34, 0x12} gives
+			// "4660". The zero byte added at the top keeps BigInteger from reading a sign.
+			byte[] unsigned = new byte[bytes.Length + 1];
+			bytes.CopyTo(unsigned, 0);
+			return(new System.Numerics.BigInteger(unsigned).ToString());
 		}
 		/// <summary>
 		/// Convert from a byte array to Hex formated string.
@@ -68,9 +70,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
 		/// <param name="bitString">Binary string.</param>
 		/// <returns>byte array.</returns>
 		public static Byte[] FromBitStringToByteArray(String bitString) {
-            // Inputs shorter than 8 are padded to one byte. Longer inputs are not padded, so
-            // remainder bits on the left are dropped: "1" + 8 zeros becomes one byte 0.
-            bitString = bitString.PadLeft(8,'0');
+            // Padded on the left to whole bytes, at least one: "1" + 8 zeros becomes {0x00, 0x01}.
+            bitString = bitString.PadLeft(Math.Max(8, (bitString.Length + 7) / 8 * 8),'0');
 			Int32 qty = bitString.Length / 8;
 			Byte[] byteArray = new Byte[qty];
 			for (int i=0; i< qty; i++){

@@ -404,6 +404,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                     case DriverType.COM:
                         IOProxy._manager.FrameExtractor = new FrameExtractor();
                         IOProxy._manager.FrameExtractor.FrameTemplateFileName = EVTARIX.ProFramework.DeviceCommunication.Communication.Properties.Settings.Default.COMFrameTemplateFileName;
+                        IOProxy._manager.FrameExtractor.FrameLength = int.Parse(EVTARIX.ProFramework.DeviceCommunication.Communication.Properties.Settings.Default.COMFrameLength);
 
                         // Setup Driver settings
                         IOProxy._manager.Driver = new SerialPortDriver();
@@ -419,6 +420,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                 }
 
                 // Setup the Manager
+                IOProxy._manager.ErrorReceived += _manager_ErrorReceived;
                 IOProxy._manager.Init();
                 IOProxy._manager.OpenConnection();
             }
@@ -927,6 +929,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             // set up for feedng to another "regular" blocking "I2C to USBMUX" lower level function
             s[0] = 0x02;
             s[1] = (byte)(wr - 2);
+            xUSBProtocol.generalI2CAccess(ref s);
         }
 
         private static void GenerateEasyScaleBitStates(bool state, byte short_time, byte long_time, int bit, out byte low_part, out byte high_part)

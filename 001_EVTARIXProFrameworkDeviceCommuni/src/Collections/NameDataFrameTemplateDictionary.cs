@@ -34,8 +34,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common.Collections
                 {
                     // A missing Name attribute gives a null key, and Add throws.
                     name = reader.GetAttribute("Name");
-                    // Built through the full constructor so ParameterDictionary is filled, unlike
-                    // DataFrameTemplate.ReadXml.
+                    // Built through the full constructor so ParameterDictionary is filled.
                     frame = new DataFrameTemplate(name,
                         Utils.ToByteArray(reader.GetAttribute("HexHeader")),
                         reader.GetAttribute("DataBitMask"),
