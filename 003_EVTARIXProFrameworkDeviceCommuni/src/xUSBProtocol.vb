@@ -741,7 +741,7 @@ Public Class xUSBProtocol
             outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWrite100Kbps)     'Byte 0 of rx/tx packet is command
         ElseIf Speed = EasyScaleSpeed._166Kbps Then
             outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWrite166Kbps)     'Byte 0 of rx/tx packet is command
-        Else : Return Status.unsupportedFeature
+        Else : mUsbHidInUse = False : Return Status.unsupportedFeature
         End If
         outBuf(1) = 1
         outBuf(2) = CByte(devAddr)
@@ -806,7 +806,7 @@ Public Class xUSBProtocol
             outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWrite100Kbps)     'Byte 0 of rx/tx packet is command
         ElseIf Speed = EasyScaleSpeed._166Kbps Then
             outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWrite166Kbps)     'Byte 0 of rx/tx packet is command
-        Else : Return Status.unsupportedFeature
+        Else : mUsbHidInUse = False : Return Status.unsupportedFeature
         End If
 
         outBuf(1) = 1
