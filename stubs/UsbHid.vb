@@ -1,7 +1,8 @@
 ' Stand-in for the USB HID access to the interface adapter (a device, not rebuilt here).
 ' Every UsbHid shares one simulated adapter: it answers each report at once with the command
 ' byte + 128 and status 0, keeps I2C register memory, the port 0 byte, the eight GPIO lines and
-' an 8 KB EEPROM, and remembers the last report it was sent.
+' an 8 KB EEPROM, and remembers the last report it was sent. A test may set Attached to False:
+' the adapter is then unplugged and answers no report.
 
 Public Module UsbHidBuffers
     Public rxBuffer(64) As Byte
@@ -16,14 +17,16 @@ Public Class UsbHid
     Private Shared ReadOnly adapterLock As New Object
 
     Public Shared Property LastReport As Byte()
+    Public Shared Property Attached As Boolean = True
     Public Property ReadBuffer As Byte()
     Public Property DataReadDone As Boolean
 
     Public Function deviceIsAttached() As Boolean
-        Return True
+        Return Attached
     End Function
 
     Public Sub ExchangeInputAndOutputReports(ByVal outBuf() As Byte, ByVal length As Integer, ByRef inBuf() As Byte, ByVal x As Integer)
+        If Not Attached Then Return
         SyncLock adapterLock
             LastReport = CType(outBuf.Clone(), Byte())
             Array.Clear(inBuf, 0, inBuf.Length)

@@ -159,9 +159,11 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
                     DataBitMask = reader.GetAttribute("DataBitMask");
                     Footer = reader.GetAttribute("Footer");
                     ParameterDictionary = new DataFrameTemplate(Name, HexHeader, DataBitMask, Footer).ParameterDictionary;
+                    // Only this template's own element is consumed; what follows it stays for the
+                    // caller, so several templates in one document each keep their values.
+                    reader.Skip();
+                    break;
                 }
-                // Read runs on every node, so the loop walks to the end of the stream; with
-                // several templates the last one wins.
                 reader.Read();
             }
 		}

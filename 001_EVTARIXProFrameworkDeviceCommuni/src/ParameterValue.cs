@@ -81,9 +81,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
 		/// <param name="value">Value to store in parameter.</param>
         public ParameterValue(int value) { 
             _byteArrayValue = BitConverter.GetBytes(value);  
-            // Negative values give the full 32-bit two's-complement text; positive values are not
-            // padded, e.g. 5 gives "101".
-            _bitStringValue = Convert.ToString(value,2);
+            // Padded to 32 bits like the four-byte array; negative values give the two's-complement text.
+            _bitStringValue = Utils.ToBitString(value);
         }
 
 

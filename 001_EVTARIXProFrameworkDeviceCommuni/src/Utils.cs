@@ -90,7 +90,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
 		/// <param name="bitString">Binary string.</param>
 		/// <returns>byte array.</returns>
 		public static Byte[] FromBitStringToReverseByteArray(String bitString) {
-			bitString = bitString.PadLeft(8,'0');
+			// A short string is padded on the right, so "1" gives {0x80}.
+			bitString = bitString.PadRight(8,'0');
 			Int32 qty = bitString.Length / 8;
 			Byte[] byteArray = new Byte[qty];
 			for (int i=0; i< qty; i++){

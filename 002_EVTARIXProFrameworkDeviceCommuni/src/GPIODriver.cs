@@ -41,9 +41,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
         }
 
         /// <summary>
-        /// Sends one report and blocks until the connector sets DataReadDone. There is no timeout,
-        /// so a device that never replies hangs the calling thread, and the method only returns
-        /// true.
+        /// Sends one report and waits until the connector sets DataReadDone. A device that does not
+        /// reply within about one second makes it return false.
         /// </summary>
         public bool sendAndReceive(byte[] inBuf)
         {
@@ -60,6 +59,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             while (!this._connector.DataReadDone)
             {
                 count++;
+                if (count > 500) return false;
                 Thread.Sleep(2);
             }
             this._connector.DataReadDone = false;

@@ -95,8 +95,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
         public bool IsOpen
         {
             // Reports live bridge attachment rather than _isOpen, so Close does not make this
-            // false.
-            get { return _connector.IsBridgeAttached; }
+            // false. Without a connector (after Dispose or a failed Init) it is false.
+            get { return _connector != null && _connector.IsBridgeAttached; }
         }
         #endregion
         #region Events

@@ -216,8 +216,10 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                 lock (IOProxy.lockThis)
                 {
                     IOProxy.i2cFirmwareVersion = value;
-                    // Dropping the manager makes the next InitManager rebuild the connection with
-                    // the new setting. Every configuration setter follows this same pattern.
+                    // The old manager is disposed, which closes its connection, and dropping it makes
+                    // the next InitManager rebuild the connection with the new setting. Every
+                    // configuration setter follows this same pattern.
+                    if (IOProxy._manager != null) IOProxy._manager.Dispose();
                     IOProxy._manager = null;
                     System.Threading.Monitor.Pulse(lockThis);
                 }
@@ -232,6 +234,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                 lock (IOProxy.lockThis)
                 {
                     IOProxy.comBaudRate = value;
+                    if (IOProxy._manager != null) IOProxy._manager.Dispose();
                     IOProxy._manager = null;
                     System.Threading.Monitor.Pulse(lockThis);
                 }
@@ -279,6 +282,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                 lock (IOProxy.lockThis)
                 {
                     IOProxy.comDataBits = value;
+                    if (IOProxy._manager != null) IOProxy._manager.Dispose();
                     IOProxy._manager = null;
                     System.Threading.Monitor.Pulse(lockThis);
                 }
@@ -311,6 +315,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                 lock (IOProxy.lockThis)
                 {
                     IOProxy.deviceAddress = value;
+                    if (IOProxy._manager != null) IOProxy._manager.Dispose();
                     IOProxy._manager = null;
                     System.Threading.Monitor.Pulse(lockThis);
                 }
@@ -325,6 +330,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                 lock (IOProxy.lockThis)
                 {
                     IOProxy.deviceDriver = value;
+                    if (IOProxy._manager != null) IOProxy._manager.Dispose();
                     IOProxy._manager = null;
                     System.Threading.Monitor.Pulse(lockThis);
                 }
@@ -357,6 +363,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
         public static bool Init()
         {
             IOProxy.InitComplete = false;
+            if (IOProxy._manager != null) IOProxy._manager.Dispose();
             IOProxy._manager = null;
             if (!InitManager()) { return false; }
             if (IOProxy.DeviceDriver == DriverType.I2C)
@@ -634,9 +641,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
     public static bool ExecuteUSBCommand(ref USBCommand cmd)
     {
         USBStatus status = USBStatus.Success;
-        // The shared status field 'st' is passed by ref, then immediately overwritten with
-        // Success, so callers of this overload never see the real status.
-        bool retStatus = ExecuteUSBCommand(ref cmd, ref st);
+        // The command's status is kept in the shared field 'st'.
+        bool retStatus = ExecuteUSBCommand(ref cmd, ref status);
         st = status;
         return retStatus;
 
@@ -653,10 +659,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
         if (!Connected)
         {
             status = USBStatus.Device_Not_Found;
-             // When there is no connection, the method returns true with status Device_Not_Found.
-             // Every path through the lock returns false, so the bool does not indicate success;
-             // callers must check status.
-             return true;
+             // The result is true only when the command ran with status Success.
+             return false;
         }
 
         lock (IOProxy.lockThis)
@@ -777,7 +781,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                     break;
             }
        }
-       return false;        
+       return (status == USBStatus.Success);
 
     }
     #endregion

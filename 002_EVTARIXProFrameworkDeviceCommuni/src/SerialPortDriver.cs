@@ -208,7 +208,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                         name = name.Replace("(", "").Replace(")", "");
 
                         // look for TLC59xxEVM response
-                        Dictionary<string, string> ser = e.Argument as XmlSettingsDictionary<string, string>;
+                        Dictionary<string, string> ser = e.Argument as Dictionary<string, string>;
 
 
                         // A local port is used for the probe so the driver's port keeps its state
@@ -250,6 +250,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                         }
                         catch
                         {
+                            // Raised again, so the scan completes with the cause as its error.
+                            throw;
                         }
                         finally
                         {
@@ -441,8 +443,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             _worker.WorkerSupportsCancellation = true;
             _worker.DoWork += new DoWorkEventHandler(worker_DoWork);
             _worker.RunWorkerCompleted += new RunWorkerCompletedEventHandler(worker_RunWorkerCompleted);
-            // The settings dictionary is handed to the worker, which reads it as an
-            // XmlSettingsDictionary; another dictionary type leaves it null in the worker.
+            // The settings dictionary is handed to the worker, which reads the probe settings
+            // from it.
             _worker.RunWorkerAsync(_settings);
 
         }

@@ -31,6 +31,7 @@ namespace Communication.Tests
             Assert.Equal(new byte[] { 0x00, 0x01 }, Utils.FromBitStringToByteArray("100000000"));
             Assert.Equal(new byte[] { 0x01 }, Utils.FromBitStringToByteArray("1"));
             Assert.Equal(new byte[] { 0x01, 0x02 }, Utils.FromBitStringToReverseByteArray("0000000100000010"));
+            Assert.Equal(new byte[] { 0x80 }, Utils.FromBitStringToReverseByteArray("1"));
             Assert.Equal("00000101", Utils.ToBitString((byte)5));
             Assert.Equal("101", Utils.ToBitString((byte)5, 3));
             Assert.Equal("0000000000000101", Utils.ToBitString((ushort)5));
@@ -76,6 +77,13 @@ namespace Communication.Tests
             DataFrameTemplate loaded = new XMLFile<DataFrameTemplate>().Load(file);
             Assert.True(template.Equals(loaded));
             Assert.Equal(16, loaded.DataLength);
+
+            var listSerializer = new XmlSerializer(typeof(List<DataFrameTemplate>));
+            var writer = new StringWriter();
+            listSerializer.Serialize(writer, new List<DataFrameTemplate> { template, new DataFrameTemplate("Get", new byte[] { 0xB2 }, "v:8", "") });
+            var templates = (List<DataFrameTemplate>)listSerializer.Deserialize(new StringReader(writer.ToString()));
+            Assert.Equal(new[] { "Set", "Get" }, templates.ConvertAll(t => t.Name));
+            Assert.Equal(8, templates[1].DataLength);
         }
 
         const string TemplateFile = @"<FrameDictionary>

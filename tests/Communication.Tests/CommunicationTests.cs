@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Threading.Tasks;
 using EVTARIX.ProFramework.DeviceCommunication;
 using EVTARIX.ProFramework.DeviceCommunication.Common;
 using EVTARIX.ProFramework.DeviceCommunication.Communication;
@@ -103,6 +104,19 @@ namespace Communication.Tests
             driver.Write(new byte[] { 0x11 });
             Assert.Equal(65, UsbHid.LastReport.Length);
             Assert.Equal(0x91, driver.Read(null)[0]);
+
+            var errors = new List<string>();
+            driver.DriverErrorReceived += (s, e) => errors.Add(e.Value.ErrorMessage);
+            UsbHid.Attached = false;
+            try
+            {
+                Assert.True(Task.Run(() => driver.Write(new byte[] { 0x11 })).Wait(5000));
+            }
+            finally
+            {
+                UsbHid.Attached = true;
+            }
+            Assert.Equal(new[] { "Error during writing the data." }, errors);
             driver.Dispose();
             Assert.False(driver.IsOpen);
         }
@@ -128,6 +142,7 @@ namespace Communication.Tests
             driver.DriverErrorReceived += (s, e) => errors.Add(e.Value.ErrorMessage);
             driver.Init();
             Assert.Equal(new[] { "Device address is not in the settings." }, errors);
+            Assert.False(driver.IsOpen);
 
             driver.Settings.Add("DeviceAddress", "72");
             driver.Init();

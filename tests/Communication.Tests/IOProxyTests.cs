@@ -70,7 +70,8 @@ namespace Communication.Tests
         static IOProxy.USBStatus Execute(IOProxy.USBCommand cmd)
         {
             IOProxy.USBStatus status = IOProxy.USBStatus.General_Failure;
-            Assert.False(IOProxy.ExecuteUSBCommand(ref cmd, ref status));
+            bool succeeded = IOProxy.ExecuteUSBCommand(ref cmd, ref status);
+            Assert.Equal(status == IOProxy.USBStatus.Success, succeeded);
             return status;
         }
 
@@ -106,6 +107,16 @@ namespace Communication.Tests
                 spi.data[0] = 0x03;
                 Assert.Equal(IOProxy.USBStatus.Success, Execute(spi));
                 Assert.Equal(0x83, spi.data[0]);
+            }
+
+            UsbHid.Attached = false;
+            try
+            {
+                Assert.Equal(IOProxy.USBStatus.Device_Not_Found, Execute(write));
+            }
+            finally
+            {
+                UsbHid.Attached = true;
             }
         }
 

@@ -147,7 +147,9 @@ namespace Communication.Tests
                     Assert.True(IOProxy.Connected);
                     var manager = (Manager)typeof(IOProxy).GetField("_manager", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
                     Assert.Equal(6, manager.FrameExtractor.FrameLength);
-                    manager.CloseConnection();
+                    Assert.True(IOProxy.Init(IOProxy.DriverType.COM, 0x48));
+                    Assert.False(manager.IsConnectionOpen);
+                    Assert.True(IOProxy.Connected);
                 }
                 finally
                 {
