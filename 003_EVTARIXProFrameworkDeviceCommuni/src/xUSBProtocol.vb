@@ -10,7 +10,7 @@ Public Class xUSBProtocol
 
     Private mUsbHid As UsbHid
     Private mPecEnabled As Boolean
-    Private mUsbHidInUse As Boolean
+    Private mUsbHidInUse As Integer
     Private mRetries As Integer
     Private mDebugCapture As Boolean
     Private mDebugFile As System.IO.StreamWriter
@@ -116,9 +116,10 @@ Public Class xUSBProtocol
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
         ' This is the busy wait for the shared adapter. Every command spins here until
-        ' mUsbHidInUse is False, then claims it. Any return after the claim must set the flag back
+        ' mUsbHidInUse is False, then claims it; Interlocked.Exchange tests and sets it in one step,
+        ' so two threads cannot both claim it. Any return after the claim must set the flag back
         ' to False, or every later command spins here forever.
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -155,7 +156,7 @@ Public Class xUSBProtocol
     'Read/write port 0 expanders on xUSB bridge
     Public Function ReadWritePort0(ByVal ReadWriteMask As Byte, ByVal WriteData As Byte, ByRef ReadDAta As Byte) As Status
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -187,7 +188,7 @@ Public Class xUSBProtocol
         Dim outBuf(64) As Byte
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -239,7 +240,7 @@ Public Class xUSBProtocol
         ActualUInt32_P3 = PT_ConvertuSecondsToCountStepsInts(PulseP2)
         ActualUInt32_St = PT_ConvertuSecondsToCountStepsInts(Stopp)
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -302,7 +303,7 @@ Public Class xUSBProtocol
 
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -441,7 +442,7 @@ Public Class xUSBProtocol
         If (devAddr < 1) Or (devAddr > 127) Then Return Status.invalidAddress
         If (dataLen < 1) Or (dataLen > 61) Then Return Status.invalidLength
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -480,7 +481,7 @@ Public Class xUSBProtocol
         If (devAddr < 1) Or (devAddr > 127) Then Return Status.invalidAddress
         If (dataLen < 1) Or (dataLen > 61) Then Return Status.invalidLength
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -517,7 +518,7 @@ Public Class xUSBProtocol
         ' dataLen is fixed at 1 here, so this check always passes.
         If (dataLen < 1) Or (dataLen > 61) Then Return Status.invalidLength
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -550,7 +551,7 @@ Public Class xUSBProtocol
         Dim dataLen As Byte = 1
         If (devAddr < 1) Or (devAddr > 127) Then Return Status.invalidAddress
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -581,14 +582,14 @@ Public Class xUSBProtocol
     ''' <summary>
     ''' data(0) is the 7-bit target address and is doubled on the wire. The length byte counts the
     ''' address byte too, so {0x48, 0x01, 0xFF} sends length 3, then 0x90 0x01 0xFF. A data(0) above
-    ''' 127 doubles past 255, and CByte throws OverflowException. A non-zero status is decoded
-    ''' through GetI2CStatus.
+    ''' 127 is refused as invalidAddress. A non-zero status is decoded through GetI2CStatus.
     ''' </summary>
     Public Function genericI2cWrite(ByVal data() As Byte) As Status
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
         If (data.Length < 2) Or (data.Length > 62) Then Return Status.invalidLength
+        If data(0) > 127 Then Return Status.invalidAddress
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -627,7 +628,7 @@ Public Class xUSBProtocol
         If (writeDataLen < 2) Or (writeDataLen > 60) Then Return Status.invalidLength
         If (readDataLen < 1) Or (readDataLen > 62) Then Return Status.invalidLength
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -668,7 +669,7 @@ Public Class xUSBProtocol
     Public Function generalI2CAccess(ByRef data() As Byte) As Status
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -727,7 +728,7 @@ Public Class xUSBProtocol
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
         If (devAddr < 1) Or (devAddr > 127) Then Return Status.invalidAddress
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -792,7 +793,7 @@ Public Class xUSBProtocol
         ' 127.
         If (devAddr < 1) Or (devAddr > 255) Then Return Status.invalidAddress
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -862,7 +863,7 @@ Public Class xUSBProtocol
     Public Function easyScale_ChangeModePin(ByVal Enabled As Boolean) As Status
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -882,7 +883,10 @@ Public Class xUSBProtocol
             mUsbHidInUse = False
             Return Status.driverError
         End If
-        ' Only the response code is checked. The status byte in rxBuffer(1) is never examined.
+        If Not rxBuffer(1) = 0 Then
+            mUsbHidInUse = False
+            Return Status.generalFailure
+        End If
         mUsbHidInUse = False
         Return Status.success
     End Function
@@ -891,7 +895,7 @@ Public Class xUSBProtocol
     Public Function easyScale_Write6116xPreLogic() As Status
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -950,7 +954,7 @@ Public Class xUSBProtocol
         loHi_uSecondsDelay = CByte(ActualUInt32_3 >> 8)                     ' High byte of ushort
         loHi_uSecondsOff = CByte(ActualUInt32_L >> 8)                     ' High byte of ushort
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1008,7 +1012,7 @@ Public Class xUSBProtocol
         Dim outBuf(64) As Byte
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1049,7 +1053,7 @@ Public Class xUSBProtocol
 
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1083,7 +1087,7 @@ Public Class xUSBProtocol
         outBuf = New Byte(64) {}
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1114,7 +1118,7 @@ Public Class xUSBProtocol
         outBuf = New Byte(64) {}
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1148,7 +1152,7 @@ Public Class xUSBProtocol
 
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1190,7 +1194,7 @@ Public Class xUSBProtocol
 
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1238,7 +1242,7 @@ Public Class xUSBProtocol
         Dim outBuf(64) As Byte
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1277,7 +1281,7 @@ Public Class xUSBProtocol
         Dim outBuf(64) As Byte
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1348,7 +1352,7 @@ Public Class xUSBProtocol
         Dim outBuf(64) As Byte
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1374,7 +1378,7 @@ Public Class xUSBProtocol
     Public Function version(ByRef ver As String) As Status
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1405,7 +1409,7 @@ Public Class xUSBProtocol
         Dim output(1) As Byte
         If Not _IsBridgeAttached Then Return output
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1434,7 +1438,7 @@ Public Class xUSBProtocol
     Public Function setBusSpeed(ByVal speed As BusSpeed) As Status
         Dim outBuf(64) As Byte
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1465,7 +1469,7 @@ Public Class xUSBProtocol
 
     Public Function ResetHardware() As Status
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1547,7 +1551,8 @@ ReadFromUSBBridge:
     ''' </summary>
     Public Function putImageOnEEPROM(ByVal ImageData() As Byte) As EEPROM_Status
         ' Read the .txt data in ImageData, which is a .txt file that has been read into an array of bytes
-        Dim imageStatus As Status = validateImage(ImageData)
+        Dim imageStatus As EEPROM_Status = validateImage(ImageData)
+        If imageStatus <> EEPROM_Status.success Then Return imageStatus
         ' The bus is switched to 100 kHz before writing and is not switched back afterwards.
         setBusSpeed(BusSpeed.speed100KHz)
 
@@ -1622,7 +1627,7 @@ ReadFromUSBBridge:
         If (numBytes < 1) Or (numBytes > 32) Then Return Status.invalidLength
         If numBytes > (8192 - address) Then Return Status.invalidLength
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1658,7 +1663,7 @@ ReadFromUSBBridge:
         If (numBytes < 1) Or (numBytes > 32) Then Return Status.invalidLength
         If numBytes > (8192 - address) Then Return Status.invalidLength
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1922,7 +1927,7 @@ RewriteEEPROM:
     Public Function SPIRead(ByRef data() As Byte) As Status
         Dim outBuf(64) As Byte
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1951,7 +1956,7 @@ RewriteEEPROM:
         Dim outBuf(64) As Byte
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1972,7 +1977,7 @@ RewriteEEPROM:
     Public Function ADS7870Convert(ByRef data() As Byte) As Status
         Dim outBuf(64) As Byte
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
-        While mUsbHidInUse
+        While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
         mUsbHidInUse = True
@@ -1986,17 +1991,17 @@ RewriteEEPROM:
         End If
         data(0) = rxBuffer(0)
         data(1) = rxBuffer(1)
-        mUsbHidInUse = False
-        ' The flag is already cleared here, so these early returns leave the adapter free. Only
-        ' data(0) and data(1) are updated when they are taken.
-        If data(1) = 1 Then Return Status.ads7870_conversion_no_start
-        If data(1) = 2 Then Return Status.ads7870_conversion_stalled
+        ' The flag is held until the reply is copied, so no other command overwrites rxBuffer
+        ' meanwhile. Only data(0) and data(1) are updated when the early returns are taken.
+        If data(1) = 1 Then mUsbHidInUse = False : Return Status.ads7870_conversion_no_start
+        If data(1) = 2 Then mUsbHidInUse = False : Return Status.ads7870_conversion_stalled
         data(2) = rxBuffer(2)
         ' Byte 2 of the reply is a count N of two-byte results, and 2N bytes are copied from index
         ' 3. For N = 4, data(3) to data(10) are filled. data must hold 3 + 2N bytes.
         For i As Integer = 0 To (rxBuffer(2) * 2 - 1)
             data(i + 3) = rxBuffer(i + 3)
         Next
+        mUsbHidInUse = False
         Return Status.success
     End Function
 
@@ -2023,7 +2028,7 @@ RewriteEEPROM:
         End Sub
 
         Public Sub TLC5924_Dual_Frame_Write()
-            While xUSBhandle.mUsbHidInUse
+            While System.Threading.Interlocked.Exchange(xUSBhandle.mUsbHidInUse, 1) <> 0
                 System.Threading.Thread.Sleep(0)
             End While
             xUSBhandle.mUsbHidInUse = True

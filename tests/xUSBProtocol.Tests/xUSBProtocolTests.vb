@@ -85,6 +85,7 @@ Public Class xUSBProtocolTests
         Assert.Equal(xUSBProtocol.Status.invalidAddress, usb.i2cWriteByteToRegister(0, 1, 1))
         Assert.Equal(xUSBProtocol.Status.invalidAddress, usb.i2cReadByteFromRegister(0, 1, 0))
         Assert.Equal(xUSBProtocol.Status.invalidAddress, usb.genericI2cRead(0, 2, 1, data))
+        Assert.Equal(xUSBProtocol.Status.invalidAddress, usb.genericI2cWrite(New Byte() {200, 1}))
         Assert.Equal(xUSBProtocol.Status.invalidLength, usb.i2cWrite(&H48, 1, 62, data))
         Assert.Equal(xUSBProtocol.Status.invalidLength, usb.i2cRead(&H48, 1, 0, data))
         Assert.Equal(xUSBProtocol.Status.invalidLength, usb.genericI2cWrite(New Byte(62) {}))
