@@ -39,7 +39,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
 
         public void Open()
         {
-            _isOpen = _connector.IsBridgeAttached;
+            _isOpen = IsOpen;
         }
 
         public void Close()

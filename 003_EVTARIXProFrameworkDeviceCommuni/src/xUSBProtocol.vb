@@ -1724,15 +1724,17 @@ ReadFromUSBBridge:
         For i = 0 To 63
             rxBuffer(i) = 0
         Next
-        ' dataRxDone must be False before the exchange starts. The loop below ends only when it
-        ' turns True. It is reset to False again afterwards so the next call starts from the same
-        ' state.
+        ' dataRxDone must be False before the exchange starts. The loop below ends when it turns
+        ' True, or with False when no reply comes within about one second. It is reset to False
+        ' again afterwards so the next call starts from the same state.
         dataRxDone = False
+        Dim started As Integer = Environment.TickCount
         mUsbHid.ExchangeInputAndOutputReports(inBuf, 64, rxBuffer, 0)
         While (dataRxDone = False)
             ' mRetries counts spin passes while waiting for the reply. It is reset to 0 at the top
             ' of every call.
             mRetries += 1
+            If Environment.TickCount - started > 1000 Then Return False
             System.Threading.Thread.Sleep(0)
         End While
         dataRxDone = False

@@ -21,6 +21,18 @@ Public Class xUSBProtocolTests
         Assert.True(usb.targetAttached())
         Assert.Equal(xUSBProtocol.Status.success, usb.register())
         Assert.Equal(xUSBProtocol.Status.unsupportedFeature, usb.unregister())
+
+        ' An adapter unplugged after attach answers nothing: the command fails and frees it.
+        UsbHid.Attached = False
+        Dim unanswered As Task(Of xUSBProtocol.Status)
+        Try
+            unanswered = Task.Run(Function() usb.ResetHardware())
+            Assert.True(unanswered.Wait(5000))
+        Finally
+            UsbHid.Attached = True
+        End Try
+        Assert.Equal(xUSBProtocol.Status.driverError, unanswered.Result)
+        Assert.Equal(xUSBProtocol.Status.success, usb.runTestProgram())
     End Sub
 
     <Fact>
