@@ -68,9 +68,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
 		public Command(String name, String parameterName, UInt16 parameterValue) {
 			this.Name = name;
 			this.ParameterDictionary = new Dictionary<string, ParameterValue>(1);
-			// The casts match the argument's own type; they only make the chosen ParameterValue
-			// overload explicit.
-			this.ParameterDictionary.Add(parameterName, new ParameterValue((UInt16)parameterValue));
+			this.ParameterDictionary.Add(parameterName, new ParameterValue(parameterValue));
         }
 		/// <summary>
 		/// Initializes a new instance of the Command class.
@@ -81,7 +79,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
 		public Command(String name, String parameterName, Boolean parameterValue) {
 			this.Name = name;
 			this.ParameterDictionary = new Dictionary<string, ParameterValue>(1);
-			this.ParameterDictionary.Add(parameterName, new ParameterValue((Boolean)parameterValue));
+			this.ParameterDictionary.Add(parameterName, new ParameterValue(parameterValue));
         }
 
 		/// <summary>

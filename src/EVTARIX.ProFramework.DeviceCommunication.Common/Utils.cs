@@ -238,16 +238,15 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common
         public static UInt16 RetriveWord(Byte[] bytes, int position)
         {
             // Little-endian word at index position: bytes {0x34, 0x12} at position 0 give 0x1234.
-            ushort ret = (ushort)(bytes[position * 2 + 1] << 8 | bytes[position * 2]);
-            return (ret);
+            return (ushort)(bytes[position * 2 + 1] << 8 | bytes[position * 2]);
         }
 
         /** No exception if not parsable. */
         public static Boolean IsNumber(String text)
         {
             // The '*' also matches an empty string, so "" counts as a number; null throws.
-            Regex objNotWholePattern = new Regex("^[0-9]*$");
-            return objNotWholePattern.IsMatch(text);
+            Regex wholeNumberPattern = new Regex("^[0-9]*$");
+            return wholeNumberPattern.IsMatch(text);
         }
 
 	}

@@ -25,7 +25,6 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common.Collections
         {
             DataFrameTemplate tempFrame;
             reader.MoveToContent();
-            XmlSerializer ser = new XmlSerializer(typeof(DataFrameTemplate));
 
             while (!reader.EOF)
             {

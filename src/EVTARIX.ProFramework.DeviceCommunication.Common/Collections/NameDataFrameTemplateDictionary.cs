@@ -26,7 +26,6 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Common.Collections
             String name;
             DataFrameTemplate frame;
             reader.MoveToContent();
-            XmlSerializer ser = new XmlSerializer(typeof(DataFrameTemplate));
 
             while (!reader.EOF)
             {
