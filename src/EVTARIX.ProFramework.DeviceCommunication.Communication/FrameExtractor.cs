@@ -88,7 +88,6 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             {
                 if (this._frameByHeaders.ContainsKey(inputHexFrameString))
                 {
-                    DataFrameTemplate dft = this._frameByHeaders[inputHexFrameString];
                     if (SavedInputHexFrameString.EndsWith(this._frameByHeaders[inputHexFrameString].Footer))
                     {
                         // Data is what lies between the matched header and the footer, taken from
@@ -220,7 +219,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             // HexHeader is counted in bytes, while Footer is a hex string, so its length is
             // halved. For example "0D0A" is 2 bytes.
             int headerLength = (dataTemplate.HexHeader == null ? 0 : dataTemplate.HexHeader.Length);
-            int footerLength = (dataTemplate.Footer == null || dataTemplate.Footer == string.Empty ? 0 : (int)dataTemplate.Footer.Length / 2);
+            int footerLength = (dataTemplate.Footer == null || dataTemplate.Footer == string.Empty ? 0 : dataTemplate.Footer.Length / 2);
             int rawDataBufferSize = headerLength + bitStringLength + footerLength;
 
             byte[] rawData = new byte[rawDataBufferSize];
@@ -231,7 +230,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             if (bitFrameString.Length > 0) 
             {
                 byte[] bitStringArray = Utils.FromBitStringToReverseByteArray(bitFrameString);
-                bitStringArray.CopyTo(rawData, (dataTemplate.HexHeader == null ? 0 : (int)dataTemplate.HexHeader.Length));
+                bitStringArray.CopyTo(rawData, (dataTemplate.HexHeader == null ? 0 : dataTemplate.HexHeader.Length));
             }
             if (dataTemplate.Footer != null && dataTemplate.Footer != string.Empty)
             {

@@ -581,7 +581,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             // The buffer is filled in place by i2cRead. On failure the method returns null rather
             // than a partial buffer.
             byte[] data = new byte[size];
-            if (!Connected) { MessageBox.Show(String.Format("Unable to process read request for address 0x{0:X}.  No device is connected.", address), "I/O Error", MessageBoxButtons.OK, MessageBoxIcon.Error); ; return null; }
+            if (!Connected) { MessageBox.Show(String.Format("Unable to process read request for address 0x{0:X}.  No device is connected.", address), "I/O Error", MessageBoxButtons.OK, MessageBoxIcon.Error); return null; }
 
             lock (IOProxy.lockThis)
             {
@@ -705,18 +705,15 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                     // byte follows. These checks only validate lengths; the whole buffer goes to
                     // generalI2CAccess unchanged.
                     int where1 = cmd.data[1];
-                    byte write_n = (byte) 0;
+                    byte write_n = 0;
                     int writeByte_asAuxAddress = cmd.data[0] & 0x04;
-                    int readOperation = cmd.data[0] & 0x10;
-                    int readAtAddress = cmd.data[0] & 0x01;
-                    int where2 = cmd.data[0] & 0x20;
-                    byte where = (byte)1;
-                    byte read_n = (byte)0;
+                    byte where = 1;
+                    byte read_n = 0;
 
                     if ((cmd.data[0] & 0x10) != 0) // writing then reading, else just reading
                     {
                         write_n = cmd.data[2];
-                        where = (byte)((byte)2 + write_n);
+                        where = (byte)(2 + write_n);
                     }
 
                     // The write count, taken from data[2], cannot exceed the buffer length minus
@@ -725,7 +722,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                     {
                         throw new Exception("IOProxy.ExecuteUSBCommand: Write length is too long.  Operation aborted.");
                     }
-                    if ((cmd.data[0] & 0x20) != 0) // then where != 0
+                    if ((cmd.data[0] & 0x20) != 0)
                     {
                         // read device address starts at 1 if was only writing, else "where"
                         if ((cmd.data[0] & 0x01) != 0) // read starts at address...
@@ -754,7 +751,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                         }
                         else
                         {
-                            read_n = (byte)1;
+                            read_n = 1;
                         }
                     }
                     // execute command
@@ -844,7 +841,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             return (int)(ct + 0.5);
         }
 
-        static int GetEasySclaeTimeOutCount(double time)
+        static int GetEasyScaleTimeOutCount(double time)
         {
             // This uses the same offset, tick size and clamp as GetEasyScaleTimeCount. With the
             // default 75 us timeout, (75 - 24.25) / 2 = 25.375, which rounds to 25.
@@ -876,8 +873,8 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
             s[wr++] = (byte)(0xe0 | ((GetEasyScaleTimeCount(bit_period * 2.0 / 3.0) >> 8) & 0x0f));
             s[wr++] = (byte)(GetEasyScaleTimeCount(bit_period * 2.0 / 3.0) & 0xff); // long bit period: 17us = 20.4e-06 <==> 0x09
             
-            s[wr++] = (byte)(0xf0 | ((GetEasySclaeTimeOutCount(time_out_period) >> 8) & 0x0f));
-            s[wr++] = (byte)(GetEasySclaeTimeOutCount(time_out_period) & 0xff); // time_out in case of no ack from device: 25us = 74.8 us <==> 0x1E
+            s[wr++] = (byte)(0xf0 | ((GetEasyScaleTimeOutCount(time_out_period) >> 8) & 0x0f));
+            s[wr++] = (byte)(GetEasyScaleTimeOutCount(time_out_period) & 0xff); // time_out in case of no ack from device: 25us = 74.8 us <==> 0x1E
 
             // ok, load our bits...
             s[wr++] = (byte)(0x81 | ((bit & 0x07) << 1)); // release bus

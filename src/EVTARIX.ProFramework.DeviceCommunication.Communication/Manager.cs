@@ -203,7 +203,7 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
 
         public void ScanForDevice()
         {
-            OnRaiseCommandExecuting(new DataEventArgs<Command>(new Command("ScanForDevice", (Dictionary<string, ParameterValue>)null)));
+            OnRaiseCommandExecuting(new DataEventArgs<Command>(new Command("ScanForDevice", null)));
             // The connection is closed before scanning because the scan probes ports and may need
             // the one in use.
             CloseConnection();

@@ -208,58 +208,53 @@ namespace EVTARIX.ProFramework.DeviceCommunication.Communication
                         name = name.Replace("(", "").Replace(")", "");
 
                         // look for TLC59xxEVM response
-                        Dictionary<string, string> ser = e.Argument as Dictionary<string, string>;
+                        Dictionary<string, string> settings = e.Argument as Dictionary<string, string>;
 
 
                         // A local port is used for the probe so the driver's port keeps its state
-                        // and handlers; this name hides the field.
-                        System.IO.Ports.SerialPort _SerialPort = new System.IO.Ports.SerialPort();
-                        _SerialPort.BaudRate = int.Parse(ser["PortBoundRate"]);
-                        _SerialPort.DataBits = int.Parse(ser["PortDataBits"]);
+                        // and handlers.
+                        System.IO.Ports.SerialPort probePort = new System.IO.Ports.SerialPort();
+                        probePort.BaudRate = int.Parse(settings["PortBoundRate"]);
+                        probePort.DataBits = int.Parse(settings["PortDataBits"]);
 
-                        _SerialPort.Parity = System.IO.Ports.Parity.None;
-                        _SerialPort.StopBits = System.IO.Ports.StopBits.One;
+                        probePort.Parity = System.IO.Ports.Parity.None;
+                        probePort.StopBits = System.IO.Ports.StopBits.One;
 
 
                         byte[] inRequest;
 
-                        inRequest = Utils.ToByteArray(ser["ScanForDeviceRequest"]);
-                        _SerialPort.PortName = name;
+                        inRequest = Utils.ToByteArray(settings["ScanForDeviceRequest"]);
+                        probePort.PortName = name;
                         
                         try
                         {
-                            _SerialPort.Open();
+                            probePort.Open();
                             // The base stream's finalizer is suppressed while the port is open and
                             // re-registered before closing, keeping the two in step for the same
                             // stream.
-                            GC.SuppressFinalize(_SerialPort.BaseStream);
-                            _SerialPort.Write(inRequest, 0, inRequest.Length);
+                            GC.SuppressFinalize(probePort.BaseStream);
+                            probePort.Write(inRequest, 0, inRequest.Length);
                             // The reply is expected within 50 ms; whatever has arrived by then is
                             // compared as a whole, so a slower or split reply fails the match.
                             System.Threading.Thread.Sleep(50);
-                            byte[] outResponce = new byte[_SerialPort.BytesToRead];
-                            _SerialPort.Read(outResponce, 0, outResponce.Length);
+                            byte[] outResponce = new byte[probePort.BytesToRead];
+                            probePort.Read(outResponce, 0, outResponce.Length);
 
                             // The reply is compared as a hex string, so the setting must be
                             // written in exactly the form Utils.ToHexString produces.
-                            if (Utils.ToHexString(outResponce) == ser["ScanForDeviceResponce"])
+                            if (Utils.ToHexString(outResponce) == settings["ScanForDeviceResponce"])
                             {
                                 bIsDeviceFound = true;
                                 break;
                             }
                         }
-                        catch
-                        {
-                            // Raised again, so the scan completes with the cause as its error.
-                            throw;
-                        }
                         finally
                         {
-                            if (_SerialPort.IsOpen)
+                            if (probePort.IsOpen)
                             {
-                                GC.ReRegisterForFinalize(_SerialPort.BaseStream);
+                                GC.ReRegisterForFinalize(probePort.BaseStream);
                             }
-                            _SerialPort.Close();
+                            probePort.Close();
                         }
 
                         break;
