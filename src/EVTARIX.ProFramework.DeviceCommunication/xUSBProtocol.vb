@@ -20,10 +20,9 @@ Public Class xUSBProtocol
     Private _DoesUserWantToUpdateUSBBridge As Boolean = True
     Private _IsVersionOk As Boolean = False
     ''' <summary>
-    ''' Assigning a Boolean to a String makes the initial value "False". ProtocolVersion returns
-    ''' that until a version read succeeds.
+    ''' ProtocolVersion returns "False" until a version read succeeds.
     ''' </summary>
-    Private _ProtocolVersion As String = CBool(False)
+    Private _ProtocolVersion As String = "False"
     ''' <summary>
     ''' The window is created only in New. The ReInitialize overloads reuse the same instance, so
     ''' the Visible check always looks at one window.
@@ -122,7 +121,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand_GPIOlines.WriteGPIOlines)     'Byte 0 of rx/tx packet is command
         outBuf(1) = GPIO_0
@@ -159,7 +157,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand.rwPort0)
         outBuf(1) = ReadWriteMask
@@ -191,7 +188,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand_GPIOlines.ReadGPIOlines)     'Byte 0 of rx/tx packet is command
 
@@ -223,7 +219,7 @@ Public Class xUSBProtocol
         ' bytes 2 to 9 (start, pulse phase 1, pulse phase 2, stop), then the start, pulse and stop
         ' polarities at bytes 10 to 12.
         Dim outBuf(64) As Byte
-        Dim ActualUInt32, ActualUInt32_P2, ActualUInt32_P3, ActualUInt32_St As UInt16
+        Dim startSteps, pulseP1Steps, pulseP2Steps, stopSteps As UInt16
 
         ' NPulses is a Byte, so this rejects only 0.
         If NPulses <= 0 Then Return Status.unsupportedFeature
@@ -235,27 +231,26 @@ Public Class xUSBProtocol
 
         ' Times above 60000 µs are clamped by the converter, so Stopp = 65000 is sent as 29998
         ' steps, the same as 60000.
-        ActualUInt32 = PT_ConvertuSecondsToCountStepsInts(Start)
-        ActualUInt32_P2 = PT_ConvertuSecondsToCountStepsInts(PulseP1)
-        ActualUInt32_P3 = PT_ConvertuSecondsToCountStepsInts(PulseP2)
-        ActualUInt32_St = PT_ConvertuSecondsToCountStepsInts(Stopp)
+        startSteps = PT_ConvertuSecondsToCountStepsInts(Start)
+        pulseP1Steps = PT_ConvertuSecondsToCountStepsInts(PulseP1)
+        pulseP2Steps = PT_ConvertuSecondsToCountStepsInts(PulseP2)
+        stopSteps = PT_ConvertuSecondsToCountStepsInts(Stopp)
 
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand_PulseTrain.SendPulses)     'Byte 0 of rx/tx packet is command
         outBuf(1) = NPulses
         ' A step count of 48 goes out as 0x00 followed by 0x30.
-        outBuf(2) = CByte(ActualUInt32 >> 8)
-        outBuf(3) = CByte(ActualUInt32 And &HFF)                'Convert ushort 16 bit to 2 x byte
-        outBuf(4) = CByte(ActualUInt32_P2 >> 8)
-        outBuf(5) = CByte(ActualUInt32_P2 And &HFF)
-        outBuf(6) = CByte(ActualUInt32_P3 >> 8)
-        outBuf(7) = CByte(ActualUInt32_P3 And &HFF)
-        outBuf(8) = CByte(ActualUInt32_St >> 8)
-        outBuf(9) = CByte(ActualUInt32_St And &HFF)
+        outBuf(2) = CByte(startSteps >> 8)
+        outBuf(3) = CByte(startSteps And &HFF)                'Convert ushort 16 bit to 2 x byte
+        outBuf(4) = CByte(pulseP1Steps >> 8)
+        outBuf(5) = CByte(pulseP1Steps And &HFF)
+        outBuf(6) = CByte(pulseP2Steps >> 8)
+        outBuf(7) = CByte(pulseP2Steps And &HFF)
+        outBuf(8) = CByte(stopSteps >> 8)
+        outBuf(9) = CByte(stopSteps And &HFF)
         outBuf(10) = CByte(StartPol)
         outBuf(11) = CByte(PulsePol)
         outBuf(12) = CByte(StopPol)
@@ -306,7 +301,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand_PulseTrain.LowHigh)     'Byte 0 of rx/tx packet is command
         If Not Enable Then
@@ -445,7 +439,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand.i2cWrite)
@@ -484,7 +477,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand.i2cRead)
@@ -521,7 +513,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = UsbCommand.i2cWrite                 'Target I2c address is shifted at GUI due to PEC bit
@@ -554,7 +545,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = UsbCommand.i2cRead
@@ -592,7 +582,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand.genericI2cWrite)
@@ -631,7 +620,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand.genericI2cRead)
@@ -672,7 +660,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         For i As Integer = 0 To (data.Length - 1)
@@ -731,11 +718,10 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         If Speed = EasyScaleSpeed._1_66Kbps Then
-            outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWrite1_66Kbs)     'Byte 0 of rx/tx packet is command
+            outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWrite1_66Kbps)     'Byte 0 of rx/tx packet is command
         ElseIf Speed = EasyScaleSpeed._10Kbps Then
             outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWrite10Kbps)     'Byte 0 of rx/tx packet is command
         ElseIf Speed = EasyScaleSpeed._100Kbps Then
@@ -796,11 +782,10 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         If Speed = EasyScaleSpeed._1_66Kbps Then
-            outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWrite1_66Kbs)     'Byte 0 of rx/tx packet is command
+            outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWrite1_66Kbps)     'Byte 0 of rx/tx packet is command
         ElseIf Speed = EasyScaleSpeed._10Kbps Then
             outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWrite10Kbps)     'Byte 0 of rx/tx packet is command
         ElseIf Speed = EasyScaleSpeed._100Kbps Then
@@ -866,7 +851,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleChangeModePin)     'Byte 0 of rx/tx packet is command
@@ -898,7 +882,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand_EasyScale.easyScaleWriteTPS6116xPrelogic)
@@ -930,7 +913,7 @@ Public Class xUSBProtocol
         ' 16-bit values, high byte first, at bytes 2 to 9.
         Dim outBuf() As Byte
         Dim loHi_uSecondsStart, loHi_uSecondsPulse, loHi_uSecondsDelay, loHi_uSecondsOff As Byte
-        Dim ActualUInt32, ActualUInt32_2, ActualUInt32_3, ActualUInt32_L As UInt16
+        Dim startSteps, pulseSteps, delaySteps, offSteps As UInt16
 
         'Perform sanity checks:
         If NumPulses <= 0 Then Return Status.unsupportedFeature
@@ -941,35 +924,34 @@ Public Class xUSBProtocol
         If Not _IsBridgeAttached Then Return Status.deviceNotFound
 
         'First convert the uint value to the initial "CountSteps" parameter
-        ActualUInt32 = ConvertuSecondsToCountStepsInts(Num_uSecondsStart)
-        ActualUInt32_2 = ConvertuSecondsToCountStepsInts(Num_uSecondsPulse)
+        startSteps = ConvertuSecondsToCountStepsInts(Num_uSecondsStart)
+        pulseSteps = ConvertuSecondsToCountStepsInts(Num_uSecondsPulse)
         ' The delay goes through the same converter as the other times. Any delay above 60000 µs
         ' is therefore sent as 29998 steps.
-        ActualUInt32_3 = ConvertuSecondsToCountStepsInts(Num_uSecondsDelay)
-        ActualUInt32_L = ConvertuSecondsToCountStepsInts(Num_uSecondsOff)
+        delaySteps = ConvertuSecondsToCountStepsInts(Num_uSecondsDelay)
+        offSteps = ConvertuSecondsToCountStepsInts(Num_uSecondsOff)
 
         'Now convert each integer CountSteps to 2 separate bytes. Use high and low bytes for ushort 16 bit:
-        loHi_uSecondsStart = CByte(ActualUInt32 >> 8)                       ' High byte of ushort
-        loHi_uSecondsPulse = CByte(ActualUInt32_2 >> 8)                     ' High byte of ushort
-        loHi_uSecondsDelay = CByte(ActualUInt32_3 >> 8)                     ' High byte of ushort
-        loHi_uSecondsOff = CByte(ActualUInt32_L >> 8)                     ' High byte of ushort
+        loHi_uSecondsStart = CByte(startSteps >> 8)                       ' High byte of ushort
+        loHi_uSecondsPulse = CByte(pulseSteps >> 8)                     ' High byte of ushort
+        loHi_uSecondsDelay = CByte(delaySteps >> 8)                     ' High byte of ushort
+        loHi_uSecondsOff = CByte(offSteps >> 8)                     ' High byte of ushort
 
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf = New Byte(64) {}                                        'Allocate array
         outBuf(0) = CByte(UsbCommand_Dimming.dimmingSendPulse)
         outBuf(1) = NumPulses
         outBuf(2) = loHi_uSecondsStart
-        outBuf(3) = CByte(ActualUInt32 And &HFF)                'Convert ushort 16 bit to 2 x byte
+        outBuf(3) = CByte(startSteps And &HFF)                'Convert ushort 16 bit to 2 x byte
         outBuf(4) = loHi_uSecondsPulse
-        outBuf(5) = CByte(ActualUInt32_2 And &HFF)                'Convert ushort 16 bit to 2 x byte
+        outBuf(5) = CByte(pulseSteps And &HFF)                'Convert ushort 16 bit to 2 x byte
         outBuf(6) = loHi_uSecondsDelay
-        outBuf(7) = CByte(ActualUInt32_3 And &HFF)                'Convert ushort 16 bit to 2 x byte
+        outBuf(7) = CByte(delaySteps And &HFF)                'Convert ushort 16 bit to 2 x byte
         outBuf(8) = loHi_uSecondsOff
-        outBuf(9) = CByte(ActualUInt32_L And &HFF)                'Convert ushort 16 bit to 2 x byte
+        outBuf(9) = CByte(offSteps And &HFF)                'Convert ushort 16 bit to 2 x byte
         If Not (sendAndReceive(outBuf)) Then
             mUsbHidInUse = False
             Return Status.driverError
@@ -1015,7 +997,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand_Dimming.dimmingEnable)
         If Not Enable Then                                      'Pass in an enable parameter. Disable if 0, else enable:
@@ -1056,7 +1037,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf = New Byte(64) {}                                        'Allocate array
         outBuf(0) = CByte(UsbCommand_TLC5924.TLC5924_WriteFrameEnableAndDotCorrection)
@@ -1090,7 +1070,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand_TLC5924.TLC5924_WriteFrameDotCorrection)
         For i As Integer = 1 To 14
@@ -1121,7 +1100,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand_TLC5924.TLC5924_WriteFrameEnable)
         outBuf(1) = EnableData(0)
@@ -1155,7 +1133,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf = New Byte(64) {}                                        'Allocate array
         outBuf(0) = CByte(UsbCommand_TLC5924.TLC5924_WriteDualFrameEnableAndDotCorrection)
@@ -1197,7 +1174,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand_TLC5924.TLC5924_SetLEDBanks)     'Byte 0 of rx/tx packet is command
         If Not bankAEnabled Then                                ' Set bank A or disable
@@ -1245,7 +1221,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand.setPullUps)
         ' ResistorValue ordinals go out as they are, openDrain 0 through ohm668 3. Renumbering the
@@ -1284,7 +1259,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand.setPullUps)
         outBuf(1) = CByte(Line10Value)
@@ -1355,7 +1329,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand.runTestProgram)
         If Not (sendAndReceive(outBuf)) Then
@@ -1381,7 +1354,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand.version)
@@ -1412,7 +1384,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand.version)
@@ -1441,7 +1412,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         outBuf(0) = CByte(UsbCommand.setBusSpeed)
         ' Any value other than speed100KHz sends 1.
@@ -1472,7 +1442,6 @@ Public Class xUSBProtocol
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand.reset)
         If Not (sendAndReceive(outBuf)) Then
@@ -1630,7 +1599,6 @@ ReadFromUSBBridge:
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand.eepromBlockWrite)
@@ -1666,7 +1634,6 @@ ReadFromUSBBridge:
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
         Dim outBuf(64) As Byte
         outBuf(0) = CByte(UsbCommand.eepromBlockRead)
         outBuf(1) = CByte((address >> 8) And &HFF)
@@ -1932,7 +1899,6 @@ RewriteEEPROM:
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         For i As Integer = 0 To (data.Length - 1)
             outBuf(i) = data(i)
@@ -1961,7 +1927,6 @@ RewriteEEPROM:
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         For i As Integer = 0 To (data.Length - 1)
             outBuf(i) = data(i)
@@ -1982,7 +1947,6 @@ RewriteEEPROM:
         While System.Threading.Interlocked.Exchange(mUsbHidInUse, 1) <> 0
             System.Threading.Thread.Sleep(0)
         End While
-        mUsbHidInUse = True
 
         For i As Integer = 0 To (data.Length - 1)
             outBuf(i) = data(i)
@@ -2033,7 +1997,6 @@ RewriteEEPROM:
             While System.Threading.Interlocked.Exchange(xUSBhandle.mUsbHidInUse, 1) <> 0
                 System.Threading.Thread.Sleep(0)
             End While
-            xUSBhandle.mUsbHidInUse = True
 
             Dim outBuf(64) As Byte
             outBuf(0) = CByte(UsbCommand_TLC5924.TLC5924_WriteDualFrameEnableAndDotCorrection)
@@ -2142,7 +2105,7 @@ RewriteEEPROM:
         easyScaleWrite166Kbps = 1
         easyScaleWrite100Kbps = 2
         easyScaleWrite10Kbps = 3
-        easyScaleWrite1_66Kbs = 4
+        easyScaleWrite1_66Kbps = 4
         easyScaleChangeModePin = 5
         easyScaleWriteTPS6116xPrelogic = 6
 
